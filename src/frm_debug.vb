@@ -37,6 +37,29 @@ Public Class frm_debug
     Private arch As String
     Private nxtitles As List(Of String)
     Private connectedProc As NamedProcess
+
+    <STAThread()> _
+    Shared Sub Main()
+        Dim frm As New frm_debug()
+        frm.ShowDialog()
+    End Sub
+
+    Sub New()
+
+        InitializeComponent()
+
+        frm = Me
+        nxtitles = New List(Of String)
+        arch = System.Reflection.Assembly.GetAssembly(GetType(frm_debug)).GetName.ProcessorArchitecture.ToString()
+        ug_root_dir = System.Environment.GetEnvironmentVariable("UGII_ROOT_DIR")
+        If Not ug_root_dir Is Nothing AndAlso Not ug_root_dir.EndsWith("\") Then
+            ug_root_dir &= "\"
+        End If
+
+        ' Set Resolver to handle Assembly not found
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf resolver
+
+    End Sub
     '-----------------------------------------------------------------------------
     'This is the main dialog handling function 
     '-----------------------------------------------------------------------------
