@@ -207,7 +207,8 @@ Public Class frm_debug
         Application.DoEvents()
     End Sub
 
-    Private Sub cmb_proc_MouseClick(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles cmb_proc.MouseClick
+    ' Mono raises Click, and no MouseClick, for a click on a ComboBox.
+    Private Sub cmb_proc_MouseClick(sender As Object, e As System.EventArgs) Handles cmb_proc.MouseClick, cmb_proc.Click
         'purge exited processes
         Dim purgelist As New List(Of NamedProcess)
         For Each proc As NamedProcess In cmb_proc.Items
@@ -293,8 +294,8 @@ Public Class frm_debug
                 System.Threading.Thread.Sleep(1000)
             Next
         End If
-        ' Choosing the NONE entry only disconnects.
-        If selected.ToString() = NamedProcess.NoStr Then
+        ' Choosing the NONE entry, or losing the selection to a session that ended, only disconnects.
+        If selected Is Nothing OrElse selected.ToString() = NamedProcess.NoStr Then
             Exit Sub
         End If
         connect(selected)
