@@ -190,17 +190,13 @@ Namespace NXOpen.Utilities
         End Function
 
         Friend Function Register(ByVal obj As TaggedObject) As Tag
-            SyncLock objects
-                lastTag += 1
-                objects.Add(lastTag, obj)
-                Return lastTag
-            End SyncLock
+            lastTag += 1
+            objects.Add(lastTag, obj)
+            Return lastTag
         End Function
 
         Friend Sub Forget(ByVal obj As TaggedObject)
-            SyncLock objects
-                objects.Remove(obj.Tag)
-            End SyncLock
+            objects.Remove(obj.Tag)
         End Sub
     End Class
 End Namespace
