@@ -128,65 +128,77 @@ Public Class frm_test
             Return
         End If
         Dim parts() As String = dlg.FileNames
-        For i As Integer = 0 To parts.Length - 1
-            ProcessPart(parts(i))
-        Next
+        ' Test and Exit are off while the parts are processed, since log lets clicks through.
+        btn_test.Enabled = False
+        btn_exit.Enabled = False
+        Try
+            For i As Integer = 0 To parts.Length - 1
+                ProcessPart(parts(i))
+            Next
+        Finally
+            btn_test.Enabled = True
+            btn_exit.Enabled = True
+        End Try
     End Sub
 
     Private Sub ProcessPart(ByVal pname As String)
         Dim opts As PartLoadStatus
         wp = sess.Parts.Open(pname, opts)
         If wp Is Nothing Then Return
-        log("")
-        log("Processing Part " & wp.FullPath)
-        Dim destdir As String = Path.GetDirectoryName(pname)
-        Dim dis() As DraftingImage = GetDraftingImages()
-        Dim id As New NXOpen.UF.UFDrf.ImageData
+        Try
+            log("")
+            log("Processing Part " & wp.FullPath)
+            Dim destdir As String = Path.GetDirectoryName(pname)
+            Dim dis() As DraftingImage = GetDraftingImages()
+            Dim id As New NXOpen.UF.UFDrf.ImageData
 
-        For i As Integer = 0 To dis.Length - 1
-            Dim imgType As DraftingImage.FileType = dis(i).GetFileType()
-            Dim wasExported As Boolean ' variable nicht benutzt... (muss aber übergeben werden)
-            Dim fname As String = dis(i).ExportFile(wasExported)
-            If File.Exists(fname) Then
-                Dim dstfile As String = Path.Combine(destdir, Path.GetFileName(fname))
-                If File.Exists(dstfile) Then ' check for existing file
-                    ' Button2 makes "No" the default, so pressing Enter keeps the existing file.
-                    If MessageBox.Show("File " & dstfile & " already exists" & ControlChars.NewLine & " Overwrite ?", "File exists", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes Then
-                        ' The old file is deleted first because File.Move throws when the
-                        ' destination already exists.
-                        My.Computer.FileSystem.DeleteFile(dstfile)
+            For i As Integer = 0 To dis.Length - 1
+                Dim imgType As DraftingImage.FileType = dis(i).GetFileType()
+                Dim wasExported As Boolean ' variable nicht benutzt... (muss aber übergeben werden)
+                Dim fname As String = dis(i).ExportFile(wasExported)
+                If File.Exists(fname) Then
+                    Dim dstfile As String = Path.Combine(destdir, Path.GetFileName(fname))
+                    If File.Exists(dstfile) Then ' check for existing file
+                        ' Button2 makes "No" the default, so pressing Enter keeps the existing file.
+                        If MessageBox.Show("File " & dstfile & " already exists" & ControlChars.NewLine & " Overwrite ?", "File exists", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes Then
+                            ' The old file is deleted first because File.Move throws when the
+                            ' destination already exists.
+                            My.Computer.FileSystem.DeleteFile(dstfile)
+                            File.Move(fname, dstfile)
+                            log("Exported " & dstfile)
+                        Else
+                            ' If the user declines, the freshly exported copy is removed so it is not
+                            ' left in the export location.
+                            My.Computer.FileSystem.DeleteFile(fname) ' Delete fresh exported file, because destination file exists
+                        End If
+                    Else
                         File.Move(fname, dstfile)
                         log("Exported " & dstfile)
-                    Else
-                        ' If the user declines, the freshly exported copy is removed so it is not
-                        ' left in the export location.
-                        My.Computer.FileSystem.DeleteFile(fname) ' Delete fresh exported file, because destination file exists
+                    End If
+                End If
+            Next
+            Dim pvw As Bitmap = getPreview(wp)
+            If pvw IsNot Nothing Then
+                ' For a part with Leaf "bracket" this gives "bracket-previev.bmp" in the part's
+                ' folder.
+                Dim dstfile As String = Path.Combine(destdir, wp.Leaf & "-previev.bmp")
+                If File.Exists(dstfile) Then
+                    If MessageBox.Show("File " & dstfile & " already exists" & ControlChars.NewLine & " Overwrite ?", "File exists", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes Then
+                        My.Computer.FileSystem.DeleteFile(dstfile)
+                        pvw.Save(dstfile, Imaging.ImageFormat.Bmp)
+                        log("Exported " & dstfile)
                     End If
                 Else
-                    File.Move(fname, dstfile)
-                    log("Exported " & dstfile)
-                End If
-            End If
-        Next
-        Dim pvw As Bitmap = getPreview(wp)
-        If pvw IsNot Nothing Then
-            ' For a part with Leaf "bracket" this gives "bracket-previev.bmp" in the part's
-            ' folder.
-            Dim dstfile As String = Path.Combine(destdir, wp.Leaf & "-previev.bmp")
-            If File.Exists(dstfile) Then
-                If MessageBox.Show("File " & dstfile & " already exists" & ControlChars.NewLine & " Overwrite ?", "File exists", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes Then
-                    My.Computer.FileSystem.DeleteFile(dstfile)
                     pvw.Save(dstfile, Imaging.ImageFormat.Bmp)
                     log("Exported " & dstfile)
                 End If
-            Else
-                pvw.Save(dstfile, Imaging.ImageFormat.Bmp)
-                log("Exported " & dstfile)
+                pvw.Dispose()
             End If
-        End If
-        ' Closes the part and its whole tree even when modified, so the next selected part starts
-        ' from a fresh open.
-        wp.Close(BasePart.CloseWholeTree.True, BasePart.CloseModified.CloseModified, Nothing)
+        Finally
+            ' Closes the part and its whole tree even when modified, so the next selected part starts
+            ' from a fresh open, and also when an export throws.
+            wp.Close(BasePart.CloseWholeTree.True, BasePart.CloseModified.CloseModified, Nothing)
+        End Try
     End Sub
 
     Private Sub RasterImages()
@@ -378,7 +390,7 @@ Public Class frm_test
         lst_log.Items.Add(msg)
         lst_log.TopIndex = lst_log.Items.Count - 1
         ' DoEvents repaints the list during long runs. It also lets button clicks be handled while
-        ' a part is still being processed.
+        ' a part is still being processed; btn_test_Click turns Test and Exit off meanwhile.
         System.Windows.Forms.Application.DoEvents()
     End Sub
 
