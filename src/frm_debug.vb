@@ -298,12 +298,17 @@ Public Class frm_debug
         If selected Is Nothing OrElse selected.ToString() = NamedProcess.NoStr Then
             Exit Sub
         End If
-        connect(selected)
+        Try
+            connect(selected)
+        Catch ex As Exception
+            log(ex.Message)
+        End Try
         If selected.connected Then
             connectedProc = selected
             log(selected.ToString() & " is connected to Port " & connectedProc.Port)
         Else
             log(selected.ToString() & " is NOT connected")
+            disconnect(selected)
         End If
         cmb_proc.Update()
         cmb_proc.SelectionLength = 0
@@ -311,6 +316,7 @@ Public Class frm_debug
     Private Sub connect(ByRef procobj As NamedProcess)
         ' Port is the process id mod 65535, e.g. Id 70000 gives 4465. If nothing listens there, up
         ' to ten more ports (4466 to 4475) are tried, with a one-second pause after each miss.
+        procobj.connected = False
         procobj.Port = procobj.Proc.Id Mod 65535
         'read current listeners
         Dim listener As IPEndPoint = GetListener(procobj.Port)

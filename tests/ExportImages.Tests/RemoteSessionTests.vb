@@ -1,4 +1,6 @@
 Imports ExportImages
+Imports System.Net
+Imports System.Net.Sockets
 
 Public Class RemoteSessionTests
     ''' <summary>
@@ -35,6 +37,40 @@ Public Class RemoteSessionTests
             End Using
         Finally
             If Not ugraf.HasExited Then ugraf.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DoesNotConnectToAListenerThatIsNoSession()
+        SetNXEnvironment()
+        Dim fake As String = Path.Combine(NewFolder(), "ugraf")
+        File.Copy("/bin/sleep", fake)
+        Dim session As Process = Process.Start(New ProcessStartInfo(fake, "60") With {.UseShellExecute = False})
+        ' Nothing listens on the session's own port, and the next one is taken by a listener that drops every call.
+        Dim unrelated As New TcpListener(IPAddress.Any, session.Id Mod 65535 + 1)
+        unrelated.Start()
+        Dim server As New System.Threading.Thread(Sub()
+                                                      Try
+                                                          Do
+                                                              Using client As TcpClient = unrelated.AcceptTcpClient()
+                                                                  client.GetStream().Read(New Byte(1023) {}, 0, 1024)
+                                                              End Using
+                                                          Loop
+                                                      Catch ex As SocketException
+                                                      End Try
+                                                  End Sub) With {.IsBackground = True}
+        server.Start()
+        Try
+            Using frm As New frm_debug()
+                CallPrivate(frm, "cmb_proc_MouseClick", Nothing, Nothing)
+                CType(frm.Controls("cmb_proc"), ComboBox).SelectedIndex = 1
+                Assert.Equal("null is NOT connected", LogOf(frm).Last())
+                CallPrivate(frm, "btn_run_Click", frm, EventArgs.Empty)
+                Assert.Equal("No Session available", LogOf(frm).Last())
+            End Using
+        Finally
+            unrelated.Stop()
+            session.Kill()
         End Try
     End Sub
 End Class
