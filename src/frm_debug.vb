@@ -265,7 +265,7 @@ Public Class frm_debug
         Next
         ' Keeps a NONE entry at index 0. Inserting and selecting it raises SelectedIndexChanged,
         ' which drops any current connection.
-        If cmb_proc.Items.Count = 0 OrElse CType(cmb_proc.Items(0), NamedProcess).ToString() <> NamedProcess.NoStr Then
+        If cmb_proc.Items.Count = 0 OrElse cmb_proc.Items(0).ToString() <> NamedProcess.NoStr Then
             cmb_proc.Items.Insert(0, New NamedProcess(Nothing))
             cmb_proc.SelectedIndex = 0
         End If
@@ -435,8 +435,7 @@ Public Class frm_debug
         Dim Listeners() As IPEndPoint = IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners()
 
         tmpport = port
-        Dim listener As IPEndPoint = Array.Find(Listeners, New Predicate(Of IPEndPoint)(AddressOf FindListener))
-        Return listener
+        Return Array.Find(Listeners, New Predicate(Of IPEndPoint)(AddressOf FindListener))
     End Function
 
     Private Shared Function FindListener(ByVal listener As IPEndPoint) As Boolean

@@ -33,8 +33,7 @@ Public Class frm_test
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf resolver
 
         ' make sure the NX variables to find the suitable asseblies are set properly
-        Dim result As Boolean
-        result = set_environment()
+        set_environment()
 
         ' get all required NXOpen Objects
         GetNX()
@@ -79,7 +78,7 @@ Public Class frm_test
             MessageBox.Show(ex.Message)
             log(ex.Message)
         End Try
-        oman = CType(sess, BaseSession).GetObjectManager
+        oman = sess.GetObjectManager
     End Sub
 
     Private Sub frm_test_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -150,10 +149,8 @@ Public Class frm_test
             log("Processing Part " & wp.FullPath)
             Dim destdir As String = Path.GetDirectoryName(pname)
             Dim dis() As DraftingImage = GetDraftingImages()
-            Dim id As New NXOpen.UF.UFDrf.ImageData
 
             For i As Integer = 0 To dis.Length - 1
-                Dim imgType As DraftingImage.FileType = dis(i).GetFileType()
                 Dim wasExported As Boolean ' variable nicht benutzt... (muss aber übergeben werden)
                 Dim fname As String = dis(i).ExportFile(wasExported)
                 If File.Exists(fname) Then
@@ -254,8 +251,7 @@ Public Class frm_test
         ' A width or height of 0 means there is no preview. Nothing is returned and the preview
         ' step is skipped.
         If (w > 0 AndAlso h > 0) Then
-            Dim bmp As Bitmap = createBitmap(w, h, px)
-            Return bmp
+            Return createBitmap(w, h, px)
         End If
         log("Part contains no valid preview")
         Return Nothing
@@ -320,7 +316,6 @@ Public Class frm_test
         path_var = Environment.GetEnvironmentVariable("PATH", EnvironmentVariableTarget.Process)
         ' NX's folders are put in front of the existing PATH so they are searched first.
         Environment.SetEnvironmentVariable("PATH", ugopen_dir + ";" + ugii_root_dir + ";" + path_var, EnvironmentVariableTarget.Process)
-        path_var = Environment.GetEnvironmentVariable("PATH")
 
         ' set DISPLAY environment variable if needed
         Dim display_env As String
@@ -368,13 +363,13 @@ Public Class frm_test
             ' The trailing comma makes this match only the NXOpen assembly itself, as in "NXOpen,
             ' Version=…", and not NXOpen.Utilities or NXOpen.UF.
             Case args.Name.StartsWith("NXOpen,") OrElse args.Name = "NXOpen"
-                Return (System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpen.dll")))
+                Return System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpen.dll"))
             Case args.Name.StartsWith("NXOpen.Utilities")
-                Return (System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpen.Utilities.dll")))
+                Return System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpen.Utilities.dll"))
             Case args.Name.StartsWith("NXOpen.UF,")
-                Return (System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpen.UF.dll")))
+                Return System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpen.UF.dll"))
             Case args.Name.StartsWith("NXOpenUI,")
-                Return (System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpenUI.dll")))
+                Return System.Reflection.Assembly.LoadFile(Path.Combine(NXOpen_root_dir, "managed\NXOpenUI.dll"))
         End Select
 
         Console.WriteLine("Could not load " & args.Name)

@@ -240,25 +240,11 @@ Namespace NXOpen.UF
             filename = Session.GetSession().SyslogFilename
         End Sub
     End Class
-
-    Public Class UFDrf
-        Public Class ImageData
-        End Class
-    End Class
 End Namespace
 
 Namespace NXOpen.Annotations
     Public Class DraftingImage
         Inherits TaggedObject
-
-        Public Enum FileType
-            Unknown
-            Bmp
-            Gif
-            Jpeg
-            Png
-            Tiff
-        End Enum
 
         Friend ReadOnly Name As String
         Private ReadOnly data As Byte()
@@ -267,22 +253,6 @@ Namespace NXOpen.Annotations
             Me.Name = name
             Me.data = data
         End Sub
-
-        Public Function GetFileType() As FileType
-            Select Case Path.GetExtension(Name).ToLowerInvariant()
-                Case ".bmp"
-                    Return FileType.Bmp
-                Case ".gif"
-                    Return FileType.Gif
-                Case ".jpg", ".jpeg"
-                    Return FileType.Jpeg
-                Case ".png"
-                    Return FileType.Png
-                Case ".tif", ".tiff"
-                    Return FileType.Tiff
-            End Select
-            Return FileType.Unknown
-        End Function
 
         ''' <summary>
         ''' Writes the image to a file of its name in the current directory and gives back its path.
