@@ -322,7 +322,7 @@ Public Class frm_debug
         Dim listener As IPEndPoint = GetListener(procobj.Port)
         If listener Is Nothing Then
             log(procobj.ToString() & " not listening on Port " & procobj.Port)
-            For port As Integer = 0 To 9
+            For trys As Integer = 0 To 9
                 procobj.Port += 1
                 log("Trying Port " & procobj.Port & " ...")
                 listener = GetListener(procobj.Port)

@@ -100,8 +100,8 @@ Public Class frm_test
         My.Settings.size = Me.Size
         My.Settings.pos = Me.Location
         My.Settings.Save()
-        Dim nx_5_64bit As ProcessorArchitecture = Reflection.Assembly.GetAssembly(GetType(frm_debug)).GetName.ProcessorArchitecture
-        If nx_5_64bit = ProcessorArchitecture.X86 Then
+        Dim arch As ProcessorArchitecture = Reflection.Assembly.GetAssembly(GetType(frm_debug)).GetName.ProcessorArchitecture
+        If arch = ProcessorArchitecture.X86 Then
             frm_debug.ResetState()
         End If
 
